@@ -157,7 +157,8 @@ Public Class ConsoleFrame
     End Sub
 
     Protected Overridable Sub OnShow()
-        Dim consoleWidth As Integer = Console.BufferWidth
+        ' Redirected output has a buffer width of 0 under Mono: nothing is clipped there.
+        Dim consoleWidth As Integer = If(Console.BufferWidth > 0, Console.BufferWidth, Integer.MaxValue)
 
         ' Start the frame on a fresh line if the cursor is mid-line.
         If Console.CursorLeft > 0 Then Console.WriteLine()

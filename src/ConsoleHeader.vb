@@ -30,7 +30,7 @@ Public Class ConsoleHeader
         Dim copyrightX As Integer
         If descriptionAttr IsNot Nothing Then
             Dim i As Integer = -1
-            For Each line As String In WrapText(descriptionAttr.Description, Me.Width - 6)
+            For Each line As String In Text.Wrap(descriptionAttr.Description, Me.Width - 6)
 
                 i += 1
                 Me.AddText(4, 3 + i, line)

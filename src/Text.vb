@@ -5,7 +5,7 @@ Friend NotInheritable Class Text
     End Sub
     Public Shared Function Wrap(text As String, width As Integer) As String()
 
-        If text.Length <= width Then
+        If text.Length <= width AndAlso Not text.Contains(vbLf) Then
             Dim retval(0) As String
             retval(0) = text
             Return retval
