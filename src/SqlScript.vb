@@ -7,6 +7,10 @@ Public Class SqlScript
 
     Public Event Message As EventHandler(Of SqlScriptMessageEventargs)
     Public Event Progress As EventHandler(Of SqlScriptProgressEventargs)
+    ''' <summary>
+    ''' Each result set that a batch returns, before its rows are read.
+    ''' </summary>
+    Public Event ResultSet(ByVal sender As Object, ByVal reader As SqlDataReader)
 
     Public Sub New(ByVal connectionString As String)
         m_connectionString = connectionString
@@ -40,8 +44,10 @@ Public Class SqlScript
                 RaiseEvent Progress(Me, progressArgs)
                 If progressArgs.Cancel Then Exit For
                 Try
-                    Using command As New SqlCommand(batches(i), connection)
-                        command.ExecuteNonQuery()
+                    Using command As New SqlCommand(batches(i), connection), reader As SqlDataReader = command.ExecuteReader()
+                        Do
+                            If reader.FieldCount > 0 Then RaiseEvent ResultSet(Me, reader)
+                        Loop While reader.NextResult()
                     End Using
                 Catch ex As SqlException
                     success = False

@@ -1,14 +1,15 @@
 ''' <summary>
-''' Runs a piece of the program with the console's output and error streams caught.
+''' Runs a piece of the program with the console's output and error streams caught, the error
+''' stream together with the output unless a writer of its own is given.
 ''' </summary>
 Friend Module ConsoleOutput
 
-    Friend Function Capture(action As Action) As String
+    Friend Function Capture(action As Action, Optional errors As IO.TextWriter = Nothing) As String
         Dim out As IO.TextWriter = Console.Out
         Dim err As IO.TextWriter = Console.Error
         Dim caught As New IO.StringWriter()
         Console.SetOut(caught)
-        Console.SetError(caught)
+        Console.SetError(If(errors, caught))
         Try
             action()
         Finally

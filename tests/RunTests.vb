@@ -94,4 +94,28 @@ Public Class RunTests
         Assert.EndsWith("╝" & Environment.NewLine & "Login failed for user 'tester'." & Environment.NewLine, output)
     End Sub
 
+    <Fact>
+    Public Sub CsvWritesEachResultSetToAFileOfItsOwn()
+        Dim csv As String = IO.Path.GetRandomFileName() & ".csv"
+        Dim exitCode As Integer
+        Run(exitCode, "select 1 as id, 'a, b' as name, null as empty;" & vbLf & "GO" & vbLf & "select 'say ""hi""' as quote;", "/csv:" & csv, "/csvh")
+
+        Dim nl As String = Environment.NewLine
+        Assert.Equal(0, exitCode)
+        Assert.Equal("id,name,empty" & nl & "1,""a, b""," & nl, IO.File.ReadAllText(csv))
+        Assert.Equal("quote" & nl & """say """"hi""""""" & nl, IO.File.ReadAllText(IO.Path.GetFileNameWithoutExtension(csv) & "_2.csv"))
+    End Sub
+
+    <Fact>
+    Public Sub ScalarWritesOnlyTheFirstValueToStdout()
+        Dim errors As New IO.StringWriter()
+        Dim exitCode As Integer
+        Dim output As String = Capture(Sub() exitCode = Program.Main(m_server.Arguments(
+            "select 'first', 2;" & vbLf & "select 'second';" & vbLf & "PRINT 'reported'", "/scalar")), errors)
+
+        Assert.Equal(0, exitCode)
+        Assert.Equal("first" & Environment.NewLine, output)
+        Assert.Equal("reported" & Environment.NewLine, errors.ToString())
+    End Sub
+
 End Class
