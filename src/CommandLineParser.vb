@@ -102,13 +102,13 @@ Public Class CommandLineParser(Of T)
     Public Sub New()
 
         For Each pi As System.Reflection.PropertyInfo In GetType(T).GetProperties
-            Dim commandLineOtionAttr = GetCommandlineOptionAttribute(pi)
+            Dim commandLineOptionAttr = GetCommandlineOptionAttribute(pi)
 
-            If commandLineOtionAttr IsNot Nothing Then
+            If commandLineOptionAttr IsNot Nothing Then
                 Dim newProperty As New ParaProperty()
-                newProperty.Argument = commandLineOtionAttr
+                newProperty.Argument = commandLineOptionAttr
                 newProperty.Property = pi
-                If commandLineOtionAttr.IsNamedParameter Then
+                If commandLineOptionAttr.IsNamedParameter Then
                     m_switchList.Add(newProperty)
                 Else
                     m_parameterList.Add(newProperty)

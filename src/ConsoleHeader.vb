@@ -11,20 +11,20 @@ Public Class ConsoleHeader
     Public Sub New(width As Integer)
         MyClass.New(System.Reflection.Assembly.GetExecutingAssembly, width)
     End Sub
-    Public Sub New(assemly As System.Reflection.Assembly, width As Integer)
+    Public Sub New(assembly As System.Reflection.Assembly, width As Integer)
         MyBase.New(width, 8)
         Me.BorderStyle = ConsoleFrameBorderStyle.Double
         Me.AddLineHorizontal(2, True)
-        Me.AddText(4, 1, assemly.GetName.Name)
+        Me.AddText(4, 1, assembly.GetName.Name)
 
 
-        Dim name As System.Reflection.AssemblyName = assemly.GetName
+        Dim name As System.Reflection.AssemblyName = assembly.GetName
         Dim descriptionAttr As System.Reflection.AssemblyDescriptionAttribute = Nothing
         Dim companyAttr As System.Reflection.AssemblyCompanyAttribute = Nothing
         Dim copyrightAttr As System.Reflection.AssemblyCopyrightAttribute = Nothing
-        InitializeCustomAttribute(Of System.Reflection.AssemblyDescriptionAttribute)(descriptionAttr, assemly)
-        InitializeCustomAttribute(Of System.Reflection.AssemblyCompanyAttribute)(companyAttr, assemly)
-        InitializeCustomAttribute(Of System.Reflection.AssemblyCopyrightAttribute)(copyrightAttr, assemly)
+        InitializeCustomAttribute(Of System.Reflection.AssemblyDescriptionAttribute)(descriptionAttr, assembly)
+        InitializeCustomAttribute(Of System.Reflection.AssemblyCompanyAttribute)(companyAttr, assembly)
+        InitializeCustomAttribute(Of System.Reflection.AssemblyCopyrightAttribute)(copyrightAttr, assembly)
 
         Dim linesAdded As Integer
         Dim copyrightX As Integer
@@ -120,8 +120,7 @@ Public Class ConsoleHeader
         Dim attrType As Type = GetType(T)
         Dim attributes As Object() = ass.GetCustomAttributes(attrType, False)
         If attributes IsNot Nothing AndAlso attributes.Length > 0 Then
-            Dim obj As Object = attributes(0)
-            attribute = CType(obj, T)
+            attribute = CType(attributes(0), T)
         Else
             attribute = Nothing
         End If
